@@ -7,10 +7,6 @@ Imports Microsoft.Office.Interop
 Partial Public NotInheritable Class ThisAddIn
     Inherits Microsoft.Office.Tools.AddIn
 
-    <System.CodeDom.Compiler.GeneratedCode("Microsoft.VisualStudio.Tools.Office.ProgrammingModel.dll", "9.0.0.0")> _
-    Friend WithEvents Application As Excel.Application
-
-
 #Region "Select Cells RibbonGroup"
     Public Shared Sub oXL_SelectHyperlinkedCells()
         Dim bFirst As Boolean
