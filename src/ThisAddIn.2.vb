@@ -485,6 +485,265 @@ Partial Public NotInheritable Class ThisAddIn
         On Error GoTo 0
     End Sub
 
+    Public Shared Sub oXL_SuperScriptFirstCharacter()
+        Dim oXLRng, oXLSelection As Excel.Range
+        Dim oXLSheet As Worksheet
+        oXLSheet = oEXA.ActiveSheet
+        oXLSelection = oXLSheet.Cells.Application.Selection
+
+        On Error Resume Next
+        ToggleStuff(False)
+
+        If CheckSelection() = False Then
+            MsgBox("This operation can't be applied to the whole column due to " & vbNewLine & "large amount of rows in Excel 2007. Please select limited data" & vbNewLine & " and reapply the operation.")
+            Exit Sub
+        End If
+
+        For Each oXLRng In oXLSelection.Cells
+            ' Characters count along the shown text; Len of a number's Value would be its byte size.
+            If Len(oXLRng.Text) > 0 Then oXLRng.Characters(1, 1).Font.Superscript = True
+        Next
+
+        ToggleStuff(True)
+        oXLSheet = Nothing
+        oXLSelection = Nothing
+        oXLRng = Nothing
+        On Error GoTo 0
+    End Sub
+
+    Public Shared Sub oXL_SuperScriptLastCharacter()
+        Dim oXLRng, oXLSelection As Excel.Range
+        Dim oXLSheet As Worksheet
+        oXLSheet = oEXA.ActiveSheet
+        oXLSelection = oXLSheet.Cells.Application.Selection
+
+        On Error Resume Next
+        ToggleStuff(False)
+
+        If CheckSelection() = False Then
+            MsgBox("This operation can't be applied to the whole column due to " & vbNewLine & "large amount of rows in Excel 2007. Please select limited data" & vbNewLine & " and reapply the operation.")
+            Exit Sub
+        End If
+
+        For Each oXLRng In oXLSelection.Cells
+            If Len(oXLRng.Text) > 0 Then oXLRng.Characters(Len(oXLRng.Text), 1).Font.Superscript = True
+        Next
+
+        ToggleStuff(True)
+        oXLSheet = Nothing
+        oXLSelection = Nothing
+        oXLRng = Nothing
+        On Error GoTo 0
+    End Sub
+
+    Public Shared Sub oXL_SubScriptFirstCharacter()
+        Dim oXLRng, oXLSelection As Excel.Range
+        Dim oXLSheet As Worksheet
+        oXLSheet = oEXA.ActiveSheet
+        oXLSelection = oXLSheet.Cells.Application.Selection
+
+        On Error Resume Next
+        ToggleStuff(False)
+
+        If CheckSelection() = False Then
+            MsgBox("This operation can't be applied to the whole column due to " & vbNewLine & "large amount of rows in Excel 2007. Please select limited data" & vbNewLine & " and reapply the operation.")
+            Exit Sub
+        End If
+
+        For Each oXLRng In oXLSelection.Cells
+            If Len(oXLRng.Text) > 0 Then oXLRng.Characters(1, 1).Font.Subscript = True
+        Next
+
+        ToggleStuff(True)
+        oXLSheet = Nothing
+        oXLSelection = Nothing
+        oXLRng = Nothing
+        On Error GoTo 0
+    End Sub
+
+    Public Shared Sub oXL_SubScriptLastCharacter()
+        Dim oXLRng, oXLSelection As Excel.Range
+        Dim oXLSheet As Worksheet
+        oXLSheet = oEXA.ActiveSheet
+        oXLSelection = oXLSheet.Cells.Application.Selection
+
+        On Error Resume Next
+        ToggleStuff(False)
+
+        If CheckSelection() = False Then
+            MsgBox("This operation can't be applied to the whole column due to " & vbNewLine & "large amount of rows in Excel 2007. Please select limited data" & vbNewLine & " and reapply the operation.")
+            Exit Sub
+        End If
+
+        For Each oXLRng In oXLSelection.Cells
+            If Len(oXLRng.Text) > 0 Then oXLRng.Characters(Len(oXLRng.Text), 1).Font.Subscript = True
+        Next
+
+        ToggleStuff(True)
+        oXLSheet = Nothing
+        oXLSelection = Nothing
+        oXLRng = Nothing
+        On Error GoTo 0
+    End Sub
+
+    Public Shared Sub oXL_Convert_Formulas_to_Values()
+        Dim oXLRng, oXLSelection As Excel.Range
+        Dim oXLSheet As Worksheet
+        oXLSheet = oEXA.ActiveSheet
+        oXLSelection = oXLSheet.Cells.Application.Selection
+
+        On Error Resume Next
+        ToggleStuff(False)
+
+        If CheckSelection() = False Then
+            MsgBox("This operation can't be applied to the whole column due to " & vbNewLine & "large amount of rows in Excel 2007. Please select limited data" & vbNewLine & " and reapply the operation.")
+            Exit Sub
+        End If
+
+        For Each oXLRng In oXLSelection.Cells
+            ' Writing the value back removes the formula.
+            If oXLRng.HasFormula Then oXLRng.Value = oXLRng.Value
+        Next
+
+        ToggleStuff(True)
+        oXLSheet = Nothing
+        oXLSelection = Nothing
+        oXLRng = Nothing
+        On Error GoTo 0
+    End Sub
+
+    Public Shared Sub oXL_Convert_Textual_Numbers_to_Values()
+        Dim oXLRng, oXLSelection As Excel.Range
+        Dim oXLSheet As Worksheet
+        oXLSheet = oEXA.ActiveSheet
+        oXLSelection = oXLSheet.Cells.Application.Selection
+
+        On Error Resume Next
+        ToggleStuff(False)
+
+        If CheckSelection() = False Then
+            MsgBox("This operation can't be applied to the whole column due to " & vbNewLine & "large amount of rows in Excel 2007. Please select limited data" & vbNewLine & " and reapply the operation.")
+            Exit Sub
+        End If
+
+        For Each oXLRng In oXLSelection.Cells
+            If TypeOf oXLRng.Value Is String And IsNumeric(oXLRng.Value) Then
+                oXLRng.NumberFormat = "General"
+                oXLRng.Value = CDbl(oXLRng.Value)
+            End If
+        Next
+
+        ToggleStuff(True)
+        oXLSheet = Nothing
+        oXLSelection = Nothing
+        oXLRng = Nothing
+        On Error GoTo 0
+    End Sub
+
+    Public Shared Sub oXL_Convert_Numbers_to_Textual_Values()
+        Dim oXLRng, oXLSelection As Excel.Range
+        Dim oXLSheet As Worksheet
+        oXLSheet = oEXA.ActiveSheet
+        oXLSelection = oXLSheet.Cells.Application.Selection
+
+        On Error Resume Next
+        ToggleStuff(False)
+
+        If CheckSelection() = False Then
+            MsgBox("This operation can't be applied to the whole column due to " & vbNewLine & "large amount of rows in Excel 2007. Please select limited data" & vbNewLine & " and reapply the operation.")
+            Exit Sub
+        End If
+
+        For Each oXLRng In oXLSelection.Cells
+            ' Excel hands numbers over as Double; text, TRUE/FALSE, dates and empty cells are left.
+            If TypeOf oXLRng.Value Is Double Then
+                oXLRng.NumberFormat = "@"
+                oXLRng.Value = CStr(oXLRng.Value)
+            End If
+        Next
+
+        ToggleStuff(True)
+        oXLSheet = Nothing
+        oXLSelection = Nothing
+        oXLRng = Nothing
+        On Error GoTo 0
+    End Sub
+
+    Public Shared Sub oXL_Change_Number_Sign()
+        Dim oXLRng, oXLSelection As Excel.Range
+        Dim oXLSheet As Worksheet
+        oXLSheet = oEXA.ActiveSheet
+        oXLSelection = oXLSheet.Cells.Application.Selection
+
+        On Error Resume Next
+        ToggleStuff(False)
+
+        If CheckSelection() = False Then
+            MsgBox("This operation can't be applied to the whole column due to " & vbNewLine & "large amount of rows in Excel 2007. Please select limited data" & vbNewLine & " and reapply the operation.")
+            Exit Sub
+        End If
+
+        For Each oXLRng In oXLSelection.Cells
+            If TypeOf oXLRng.Value Is Double Then oXLRng.Value = -oXLRng.Value
+        Next
+
+        ToggleStuff(True)
+        oXLSheet = Nothing
+        oXLSelection = Nothing
+        oXLRng = Nothing
+        On Error GoTo 0
+    End Sub
+
+    Public Shared Sub oXL_Spell_Numbers()
+        Dim oXLRng, oXLSelection As Excel.Range
+        Dim oXLSheet As Worksheet
+        oXLSheet = oEXA.ActiveSheet
+        oXLSelection = oXLSheet.Cells.Application.Selection
+
+        On Error Resume Next
+        ToggleStuff(False)
+
+        If CheckSelection() = False Then
+            MsgBox("This operation can't be applied to the whole column due to " & vbNewLine & "large amount of rows in Excel 2007. Please select limited data" & vbNewLine & " and reapply the operation.")
+            Exit Sub
+        End If
+
+        For Each oXLRng In oXLSelection.Cells
+            If TypeOf oXLRng.Value Is Double Then oXLRng.Value = SpellNumber(oXLRng.Value)
+        Next
+
+        ToggleStuff(True)
+        oXLSheet = Nothing
+        oXLSelection = Nothing
+        oXLRng = Nothing
+        On Error GoTo 0
+    End Sub
+
+    ''' <summary>
+    ''' Whole part of dNum in English words, without "and": 1234 gives "One Thousand Two Hundred
+    ''' Thirty Four", 0 "Zero", -15 "Minus Fifteen".
+    ''' </summary>
+    Public Shared Function SpellNumber(ByVal dNum As Double) As String
+        Dim sWords() As String = Split("Zero One Two Three Four Five Six Seven Eight Nine Ten Eleven Twelve Thirteen Fourteen Fifteen Sixteen Seventeen Eighteen Nineteen")
+        Dim sTens() As String = Split("Twenty Thirty Forty Fifty Sixty Seventy Eighty Ninety")
+        Dim sScale() As String = Split("Billion Million Thousand Hundred")
+        Dim dSize() As Double = {1000000000.0#, 1000000.0#, 1000.0#, 100.0#}
+        Dim i As Integer
+        dNum = Fix(dNum)
+        If dNum < 0 Then Return "Minus " & SpellNumber(-dNum)
+        ' The largest scale that fits names the leading part; the remainder is spelled after it.
+        For i = 0 To 3
+            If dNum >= dSize(i) Then
+                SpellNumber = SpellNumber(Fix(dNum / dSize(i))) & " " & sScale(i)
+                If dNum Mod dSize(i) > 0 Then SpellNumber = SpellNumber & " " & SpellNumber(dNum Mod dSize(i))
+                Exit Function
+            End If
+        Next
+        If dNum < 20 Then Return sWords(dNum)
+        SpellNumber = sTens(Fix(dNum / 10) - 2)
+        If dNum Mod 10 > 0 Then SpellNumber = SpellNumber & " " & sWords(dNum Mod 10)
+    End Function
+
 
 #End Region
 

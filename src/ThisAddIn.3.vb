@@ -16,6 +16,26 @@ Imports System.Resources
 Partial Public NotInheritable Class ThisAddIn
     Inherits Microsoft.Office.Tools.AddIn
 
+    Public Shared Sub oXL_DeleteBlankRows2()
+        Dim oX As Excel.Worksheet, oRange As Excel.Range
+        oX = oEXA.ActiveSheet : oRange = oX.Cells.Application.Selection
+        ToggleStuff(False)
+        On Error GoTo Done_Delete_Blank_Rows
+
+        Dim intRow As Integer
+        With oX.UsedRange
+            ' Bottom up, so deleting a row never shifts a row that has not been checked yet. A row
+            ' is blank when CountA finds no value in any of its cells.
+            For intRow = .Row + .Rows.Count - 1 To .Row Step -1
+                If oEXA.WorksheetFunction.CountA(oX.Rows(intRow)) = 0 Then oX.Rows(intRow).Delete()
+            Next
+        End With
+
+        oX = Nothing : oRange = Nothing
+Done_Delete_Blank_Rows:
+        ToggleStuff(True)
+    End Sub
+
     Public Shared Sub oXL_DelEmptyCols()
         Dim oX As Excel.Worksheet, oRange As Excel.Range
         oX = oEXA.ActiveSheet : oRange = oX.Cells.Application.Selection
