@@ -455,7 +455,7 @@ Public Class rbnOpenXL
     End Sub
 
     Public Sub SearchExcel(ByVal control As IRibbonControl)
-        ThisAddIn.oxl_OpenIE("EXCELITEMS")
+        ThisAddIn.oxl_OpenIE("ZENBEREN")
     End Sub
 
     Public Sub SearchEbay(ByVal control As IRibbonControl)
