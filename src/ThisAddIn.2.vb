@@ -90,7 +90,7 @@ Partial Public NotInheritable Class ThisAddIn
             For Each oXLRng In oXLSelection.Cells
                 ' Keeps the text from position loc + 1 onward, so "ABCDE" with loc 2 gives "CDE".
                 ' Cells not longer than loc are left unchanged.
-                If Len(oXLRng.Value) > loc Then oXLRng.Value = Mid(oXLRng.Value, loc + 1, Len(oXLRng.Value))
+                If Len(CStr(oXLRng.Value)) > loc Then oXLRng.Value = Mid(oXLRng.Value, loc + 1, Len(CStr(oXLRng.Value)))
             Next
         Else
             MsgBox("Only numeric values are processed.")
@@ -123,7 +123,7 @@ Partial Public NotInheritable Class ThisAddIn
         If IsNumeric(loc) Then
             For Each oXLRng In oXLSelection.Cells
                 ' "ABCDE" with loc 2 gives "ABC". Cells not longer than loc are left unchanged.
-                If Len(oXLRng.Value) > loc Then oXLRng.Value = Mid(oXLRng.Value, 1, Len(oXLRng.Value) - loc)
+                If Len(CStr(oXLRng.Value)) > loc Then oXLRng.Value = Mid(oXLRng.Value, 1, Len(CStr(oXLRng.Value)) - loc)
             Next
         Else
             MsgBox("Only numeric values are processed.")
@@ -158,7 +158,7 @@ Partial Public NotInheritable Class ThisAddIn
         ' longer than Endloc are changed.
         If Startloc < Endloc Then
             For Each oXLRng In oXLSelection.Cells
-                If Len(oXLRng.Value) > Endloc Then oXLRng.Value = Mid(oXLRng.Value, 1, Startloc - 1) & Mid(oXLRng.Value, Endloc + 1, Len(oXLRng.Value))
+                If Len(CStr(oXLRng.Value)) > Endloc Then oXLRng.Value = Mid(oXLRng.Value, 1, Startloc - 1) & Mid(oXLRng.Value, Endloc + 1, Len(CStr(oXLRng.Value)))
             Next
         Else
             MsgBox("Invalid Data Entered !")
@@ -218,10 +218,10 @@ Partial Public NotInheritable Class ThisAddIn
         ElseIf apos = -1 Then
             For Each oXLRng In oXLSelection.Cells
                 oXLRng.NumberFormat = "@"
-                If Len(oXLRng.Value) > 1 Then
+                If Len(CStr(oXLRng.Value)) > 1 Then
                     ' CInt rounds halves to even, so the text goes after 2 characters for length 5
                     ' and after 4 for length 7. "ABCDE" with "x" gives "ABxCDE".
-                    oXLRng.Value = Mid(oXLRng.Value, 1, CInt(Len(oXLRng.Value) / 2)) & atext & Mid(oXLRng.Value, CInt(Len(oXLRng.Value) / 2) + 1, Len(oXLRng.Value))
+                    oXLRng.Value = Mid(oXLRng.Value, 1, CInt(Len(CStr(oXLRng.Value)) / 2)) & atext & Mid(oXLRng.Value, CInt(Len(CStr(oXLRng.Value)) / 2) + 1, Len(CStr(oXLRng.Value)))
                 Else
                     oXLRng.Value = oXLRng.Value & atext
                 End If
@@ -232,8 +232,8 @@ Partial Public NotInheritable Class ThisAddIn
                 oXLRng.NumberFormat = "@"
                 ' "ABCDE" with apos 2 gives "ABxCDE". If the cell is not longer than apos, the
                 ' text is appended instead.
-                If Len(oXLRng.Value) > apos Then
-                    oXLRng.Value = Mid(oXLRng.Value, 1, apos) & atext & Mid(oXLRng.Value, apos + 1, Len(oXLRng.Value))
+                If Len(CStr(oXLRng.Value)) > apos Then
+                    oXLRng.Value = Mid(oXLRng.Value, 1, apos) & atext & Mid(oXLRng.Value, apos + 1, Len(CStr(oXLRng.Value)))
                 Else
                     oXLRng.Value = oXLRng.Value & atext
                 End If

@@ -353,8 +353,8 @@ Partial Public NotInheritable Class ThisAddIn
         ' Only the first character of the whole cell is raised, not each sentence: "hELLO. wORLD"
         ' becomes "Hello. world". Cells shorter than two characters are left as they are.
         For Each mcell In oWrng.Cells
-            If Len(mcell.Value) >= 2 Then
-                mcell.Value = UCase(Left(mcell.Value, 1)) & LCase(Right(mcell.Value, Len(mcell.Value) - 1))
+            If Len(CStr(mcell.Value)) >= 2 Then
+                mcell.Value = UCase(Left(mcell.Value, 1)) & LCase(Right(mcell.Value, Len(CStr(mcell.Value)) - 1))
             End If
         Next
 
