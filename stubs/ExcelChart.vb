@@ -4,31 +4,31 @@ Namespace Microsoft.Office.Interop.Excel
 
     Public Class Chart
         Inherits SheetBase
-        Friend Obj As ChartObject, Lf As Double, Tp As Double, W As Double = 360, H As Double = 216
+        Friend Owner As ChartObject, Left As Double, Top As Double, Width As Double = 360, Height As Double = 216
 
         ' Its ChartObject, or the workbook for a chart sheet.
         Public ReadOnly Property Parent As Object
             Get
-                Return If(Obj, CObj(Wb))
+                Return If(Owner, CObj(Book))
             End Get
         End Property
 
         Public ReadOnly Property ChartArea As ChartArea
             Get
-                Return New ChartArea With {.C = Me}
+                Return New ChartArea With {.Chart = Me}
             End Get
         End Property
 
         ' What a chart shows is not kept, so pasting into it only needs something on the clipboard.
         Public Sub Paste(Optional Type As Object = Nothing)
-            If Wb.App.Clip Is Nothing Then Throw Fail("Paste method of Chart class failed")
+            If Book.App.Clipboard Is Nothing Then Throw Fail("Paste method of Chart class failed")
         End Sub
 
         ' Writes a blank GIF of the chart's size: Excel's chart renderer is not rebuilt.
         Public Function Export(Filename As String, Optional FilterName As Object = Nothing) As Boolean
-            Using b As New Drawing.Bitmap(Math.Max(1, CInt(W)), Math.Max(1, CInt(H))), g = Drawing.Graphics.FromImage(b), f = IO.File.Create(Filename)
-                g.Clear(Drawing.Color.White)
-                b.Save(f, Drawing.Imaging.ImageFormat.Gif)
+            Using bitmap As New Drawing.Bitmap(Math.Max(1, CInt(Width)), Math.Max(1, CInt(Height))), graphics = Drawing.Graphics.FromImage(bitmap), file = IO.File.Create(Filename)
+                graphics.Clear(Drawing.Color.White)
+                bitmap.Save(file, Drawing.Imaging.ImageFormat.Gif)
             End Using
             Return True
         End Function
@@ -36,81 +36,81 @@ Namespace Microsoft.Office.Interop.Excel
         ' Moves the chart to a new chart sheet before the active sheet; that sheet becomes active.
         Public Function Location(Where As XlChartLocation, Optional Name As Object = Nothing) As Chart
             If Where <> XlChartLocation.xlLocationAsNewSheet Then Throw Fail("Location method of Chart class failed")
-            If Obj IsNot Nothing Then Obj.Delete()
-            Obj = Nothing
-            Me.Name = If(Name Is Nothing, "Chart" & (Wb.L.Count + 1), CStr(Name))
-            Wb.L.Insert(Math.Max(0, Wb.L.IndexOf(Wb.Act)), Me)
+            If Owner IsNot Nothing Then Owner.Delete()
+            Owner = Nothing
+            Me.Name = If(Name Is Nothing, "Chart" & (Book.SheetList.Count + 1), CStr(Name))
+            Book.SheetList.Insert(Math.Max(0, Book.SheetList.IndexOf(Book.CurrentSheet)), Me)
             Activate()
             Return Me
         End Function
 
         Public Overrides Sub Delete()
-            If Obj IsNot Nothing Then Obj.Delete() Else MyBase.Delete()
+            If Owner IsNot Nothing Then Owner.Delete() Else MyBase.Delete()
         End Sub
     End Class
 
     Public Class ChartArea
-        Friend C As Chart
+        Friend Chart As Chart
 
         Public Sub Copy()
-            C.Wb.App.Clip = New Clip With {.Chart = C, .PW = C.W, .PH = C.H}
+            Chart.Book.App.Clipboard = New Clip With {.Chart = Chart, .PictureWidth = Chart.Width, .PictureHeight = Chart.Height}
         End Sub
     End Class
 
     Public Class ChartObject
-        Friend Ws As Worksheet
+        Friend Sheet As Worksheet
         Public Property Name As String
         Public Property Chart As Chart
 
         Public Sub Delete()
-            Ws.Charts.Remove(Me)
-            If Ws.Obj Is Me Then Ws.Obj = Nothing
+            Sheet.Charts.Remove(Me)
+            If Sheet.SelectedObject Is Me Then Sheet.SelectedObject = Nothing
         End Sub
     End Class
 
     Public Class ChartObjects
         Inherits Coll(Of ChartObject)
-        Friend Ws As Worksheet
+        Friend Sheet As Worksheet
 
         Public Function Add(Left As Double, Top As Double, Width As Double, Height As Double) As ChartObject
-            Dim n = L.Count + 1
-            Do While L.Exists(Function(o) o.Name = "Chart " & n)
+            Dim n = ItemList.Count + 1
+            Do While ItemList.Exists(Function(o) o.Name = "Chart " & n)
                 n += 1
             Loop
-            Dim c As New Chart With {.Wb = Ws.Wb, .Lf = Left, .Tp = Top, .W = Width, .H = Height}
-            c.Obj = New ChartObject With {.Ws = Ws, .Name = "Chart " & n, .Chart = c}
-            L.Add(c.Obj)
-            Return c.Obj
+            Dim newChart As New Chart With {.Book = Sheet.Book, .Left = Left, .Top = Top, .Width = Width, .Height = Height}
+            newChart.Owner = New ChartObject With {.Sheet = Sheet, .Name = "Chart " & n, .Chart = newChart}
+            ItemList.Add(newChart.Owner)
+            Return newChart.Owner
         End Function
 
         Public Sub Delete()
-            For Each o In L.ToList()
+            For Each o In ItemList.ToList()
                 o.Delete()
             Next
         End Sub
     End Class
 
     Public Class Picture
-        Friend Ws As Worksheet
+        Friend Sheet As Worksheet
         Public Property Width As Double
         Public Property Height As Double
 
         Public Sub CopyPicture(Optional Appearance As Object = Nothing, Optional Format As Object = Nothing)
-            Ws.Wb.App.Clip = New Clip With {.PW = Width, .PH = Height}
+            Sheet.Book.App.Clipboard = New Clip With {.PictureWidth = Width, .PictureHeight = Height}
         End Sub
 
         Public Sub Delete()
-            If Ws.Obj Is Me Then Ws.Obj = Nothing
+            If Sheet.SelectedObject Is Me Then Sheet.SelectedObject = Nothing
         End Sub
     End Class
 
     Public Class PivotTable
-        Friend Ws As Worksheet, Rc As Rect
+        Friend Sheet As Worksheet, Area As Rect
         Public Property Name As String
 
         Public ReadOnly Property TableRange1 As Range
             Get
-                Return New Range(Ws, Rc)
+                Return New Range(Sheet, Area)
             End Get
         End Property
 

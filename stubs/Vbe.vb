@@ -20,7 +20,7 @@ Namespace Microsoft.Vbe.Interop
         ' Sheet and workbook modules can't be removed.
         Public Sub Remove(VBComponent As VBComponent)
             If VBComponent.Type = vbext_ComponentType.vbext_ct_Document Then Throw New System.Runtime.InteropServices.COMException("Invalid procedure call or argument")
-            L.Remove(VBComponent)
+            ItemList.Remove(VBComponent)
         End Sub
     End Class
 
