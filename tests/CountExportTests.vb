@@ -94,7 +94,7 @@ Public Class CountExportTests
         Click("ChartSlideShow", replies.Split(","c))
         Assert.Equal(shown, Dialogs.Shown.Count)
         Assert.Equal("OK for next chart, Cancel to stop.", Dialogs.Shown(shown - 1))
-        Assert.Equal(sheets, String.Join(",", CType(App.ActiveWorkbook.Sheets, IEnumerable).Cast(Of Object).Select(Function(s) s.Name)))
+        Assert.Equal(sheets, SheetNames())
         Assert.Equal(2, App.ActiveWorkbook.Sheets("S").ChartObjects.Count)
         Assert.Equal("S", App.ActiveSheet.Name)
         Assert.False(App.DisplayFullScreen)

@@ -45,6 +45,11 @@ Public Module Session
         Return App.ActiveSheet.Range(address)
     End Function
 
+    ''' <summary>The names of a workbook's sheets (the active one's by default), joined by ",".</summary>
+    Public Function SheetNames(Optional ByVal book As Object = Nothing) As String
+        Return String.Join(",", CType(If(book, App.ActiveWorkbook).Sheets, IEnumerable).Cast(Of Object).Select(Function(s) s.Name))
+    End Function
+
     Public Function Selected() As String
         Return App.Selection.Address(False, False)
     End Function

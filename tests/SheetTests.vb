@@ -1,10 +1,6 @@
 Imports Xunit
 
 Public Class SheetTests
-    Private Function Names(Optional b As Object = Nothing) As String
-        Return String.Join(",", CType(If(b, App.ActiveWorkbook).Sheets, IEnumerable).Cast(Of Object).Select(Function(s) s.Name))
-    End Function
-
     Private Function Vis() As String
         Return String.Join(",", CType(App.ActiveWorkbook.Sheets, IEnumerable).Cast(Of Object).Select(Function(s) CInt(s.Visible)))
     End Function
@@ -36,7 +32,7 @@ Public Class SheetTests
     Public Sub DeleteBlankSheetsKeepsFilledAndChartSheets()
         Open("<sheet name='A'/><sheet name='B'><c r='C3' v='x'/></sheet><chartsheet name='X'/><sheet name='C' visible='0'/>")
         Click("DeleteBlankSheets")
-        Assert.Equal("B,X", Names())
+        Assert.Equal("B,X", SheetNames())
     End Sub
 
     <Theory>
@@ -62,7 +58,7 @@ Public Class SheetTests
     Public Sub SortAllSheetsIgnoresCaseAndUnhides()
         Open("<sheet name='b'/><sheet name='C'/><sheet name='a' visible='0'/><sheet name='B2'/>")
         Click("SortALLSheets")
-        Assert.Equal("a,b,B2,C", Names())
+        Assert.Equal("a,b,B2,C", SheetNames())
         Assert.Equal("-1,-1,-1,-1", Vis())
     End Sub
 
@@ -73,7 +69,7 @@ Public Class SheetTests
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(f))
         Click("ExportasWorkBook", f)
         Dim b = App.Workbooks.Open(f)
-        Assert.Equal("S,T", Names(b))
+        Assert.Equal("S,T", SheetNames(b))
         Assert.Equal("x", b.Sheets("S").Range("A1").Value)
     End Sub
 
@@ -84,7 +80,7 @@ Public Class SheetTests
         Assert.Equal("Done! Please Check the location of this workbook.", Dialogs.Shown(0))
         For Each n In {"S", "T"}
             Dim b = App.Workbooks.Open(IO.Path.Combine(w.Path, "Book1", n & ".xls"))
-            Assert.Equal(n, Names(b))
+            Assert.Equal(n, SheetNames(b))
             Assert.Equal(w.Sheets(n).UsedRange.Address, b.Sheets(1).UsedRange.Address)
             Assert.Equal(Txt(w.Sheets(n).UsedRange), Txt(b.Sheets(1).UsedRange))
         Next
@@ -96,7 +92,7 @@ Public Class SheetTests
              "<sheet name='B'><c r='A1' v='h'/><c r='A2' v='3'/><c r='B2' v='4'/><c r='C2' v='9'/><c r='A3' v='5'/><c r='B3' v='6'/></sheet>")
         Click("MergeWorksheets")
         Dim m = App.ActiveWorkbook.Sheets("Master")
-        Assert.Equal("A,B,Master", Names())
+        Assert.Equal("A,B,Master", SheetNames())
         Assert.Equal("$A$1:$B$4", m.UsedRange.Address)
         Assert.Equal("H1,H2,1,2,3,4,5,6", Txt(m.UsedRange))
         Assert.True(m.Range("B1").Font.Bold)
@@ -108,7 +104,7 @@ Public Class SheetTests
         Open("<sheet name='A'><c r='A1' v='H'/><c r='A2' v='1'/></sheet><sheet name='Master'/>")
         Click("MergeWorksheets")
         Assert.Equal("There is a worksheet called as 'Master'." & vbCrLf & "Please remove or rename this worksheet since 'Master' would bethe name of the result worksheet of this process.", Dialogs.Shown(0))
-        Assert.Equal("A,Master", Names())
+        Assert.Equal("A,Master", SheetNames())
         Assert.Equal(0, App.WorksheetFunction.CountA(App.ActiveWorkbook.Sheets("Master").Cells))
     End Sub
 
@@ -148,7 +144,7 @@ Public Class SheetTests
         Assert.Equal(reply = "Yes", IO.File.Exists(f))
         If reply = "No" Then Return
         Dim b = App.Workbooks.Open(f)
-        Assert.Equal("A,C", Names(b))
+        Assert.Equal("A,C", SheetNames(b))
         Assert.Equal(3.0, b.Sheets("A").Range("A1").Value)
         Assert.False(b.Sheets("A").Range("A1").HasFormula)
         Assert.Equal(0, b.Sheets("A").Hyperlinks.Count)
