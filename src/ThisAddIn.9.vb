@@ -63,8 +63,9 @@ Partial Public NotInheritable Class ThisAddIn
             oCht.Location(Microsoft.Office.Interop.Excel.XlChartLocation.xlLocationAsNewSheet, "ChartTemp")
             oEXA.ScreenUpdating = True
 
-            If MsgBox("OK for next chart, Cancel to stop.", vbQuestion + vbOKCancel) = vbCancel Then Exit For
+            Dim answer = MsgBox("OK for next chart, Cancel to stop.", vbQuestion + vbOKCancel)
             oEXA.ActiveWorkbook.Charts("ChartTemp").delete()
+            If answer = vbCancel Then Exit For
         Next k
 ends:
         On Error GoTo 0

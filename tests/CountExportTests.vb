@@ -87,15 +87,15 @@ Public Class CountExportTests
     End Sub
 
     <Theory>
-    <InlineData("OK,OK", 2, "S")>
-    <InlineData("Cancel", 1, "ChartTemp,S")>
-    Public Sub ChartSlideShowShowsEachChartInTurn(replies As String, shown As Integer, sheets As String)
-        Open("<sheet name='S'><chart name='C1'/><chart name='C2'/></sheet>")
+    <InlineData("OK,OK,OK", 3)>
+    <InlineData("OK,Cancel", 2)>
+    Public Sub ChartSlideShowShowsEachChartInTurn(replies As String, shown As Integer)
+        Open("<sheet name='S'><chart name='C1'/><chart name='C2'/><chart name='C3'/></sheet>")
         Click("ChartSlideShow", replies.Split(","c))
         Assert.Equal(shown, Dialogs.Shown.Count)
         Assert.Equal("OK for next chart, Cancel to stop.", Dialogs.Shown(shown - 1))
-        Assert.Equal(sheets, SheetNames())
-        Assert.Equal(2, App.ActiveWorkbook.Sheets("S").ChartObjects.Count)
+        Assert.Equal("S", SheetNames())
+        Assert.Equal(3, App.ActiveWorkbook.Sheets("S").ChartObjects.Count)
         Assert.Equal("S", App.ActiveSheet.Name)
         Assert.False(App.DisplayFullScreen)
     End Sub
