@@ -31,7 +31,8 @@ Partial Public NotInheritable Class ThisAddIn
         On Error Resume Next
         Dim osht As Excel.Worksheet
         osht = oEXA.ActiveSheet
-        osht.SaveAs(oEXA.GetSaveAsFilename(, "MS Excel Files (97-2003) (*.xls), *.xls"))
+        osht.Copy()
+        oEXA.ActiveWorkbook.SaveAs(oEXA.GetSaveAsFilename(, "MS Excel Files (97-2003) (*.xls), *.xls"))
         osht = Nothing
         On Error GoTo 0
     End Sub

@@ -404,6 +404,7 @@ Namespace Microsoft.Office.Interop.Excel
     Public MustInherit Class SheetBase
         Friend Book As Workbook, Visibility As Integer = -1, Selected As Boolean
         Public Property Name As String
+        Public ReadOnly Property Tab As New Tab
 
         Public ReadOnly Property Index As Integer
             Get
@@ -462,7 +463,6 @@ Namespace Microsoft.Office.Interop.Excel
         Inherits SheetBase
         Friend StoredCells As New Dictionary(Of Long, Cell), SelectedRange As Range, CurrentCell As Range, SelectedObject As Object, SheetPassword As String
         Friend Charts As New List(Of ChartObject), Pivots As New List(Of PivotTable)
-        Public ReadOnly Property Tab As New Tab
 
         Friend Sub New(book As Workbook, name As String)
             Me.Book = book
@@ -610,8 +610,10 @@ Namespace Microsoft.Office.Interop.Excel
             SheetPassword = Nothing
         End Sub
 
-        Public Sub SaveAs(Filename As Object)
-            Book.SaveAs(Filename)
+        ' Copies this sheet into a new workbook, which becomes active.
+        Public Sub Copy()
+            Dim thisSheet As New Sheets With {.Book = Book, .FixedList = New List(Of SheetBase) From {Me}}
+            thisSheet.Copy()
         End Sub
 
         ' Pastes the clipboard: cells at the selection's top left (then selected), a chart as a new chart object.

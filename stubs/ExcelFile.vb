@@ -139,7 +139,8 @@ Namespace Microsoft.Office.Interop.Excel
             Dim ws = TryCast(sheet, Worksheet), xml As New XElement(If(ws Is Nothing, "chartsheet", "sheet"), New XAttribute("name", sheet.Name))
             If view AndAlso ws IsNot Nothing Then WriteAttr(xml, "sel", ws.SelectedRange.Address(False, False), "A1")
             WriteAttr(xml, "visible", sheet.Visibility, -1)
-            If ws IsNot Nothing Then WriteAttr(xml, "tab", ws.Tab.ColorIndex, -4142) : WriteAttr(xml, "password", ws.SheetPassword, Nothing)
+            WriteAttr(xml, "tab", sheet.Tab.ColorIndex, -4142)
+            If ws IsNot Nothing Then WriteAttr(xml, "password", ws.SheetPassword, Nothing)
             If view Then WriteAttr(xml, "selected", sheet.Selected, False)
             If ws Is Nothing Then Return xml
             For Each cellKey In ws.StoredCells.Keys.OrderBy(Function(n) n)
@@ -187,8 +188,9 @@ Namespace Microsoft.Office.Interop.Excel
             Dim ws As Worksheet = Nothing, sheet As SheetBase
             If xml.Name.LocalName = "sheet" Then ws = New Worksheet(book, AttrText(xml, "name")) : sheet = ws Else sheet = New Chart With {.Book = book, .Name = AttrText(xml, "name")}
             sheet.Visibility = CInt(AttrNumber(xml, "visible", -1)) : sheet.Selected = AttrText(xml, "selected") = "1"
+            sheet.Tab.ColorIndex = CInt(AttrNumber(xml, "tab", -4142))
             If ws Is Nothing Then Return sheet
-            ws.Tab.ColorIndex = CInt(AttrNumber(xml, "tab", -4142)) : ws.SheetPassword = AttrText(xml, "password")
+            ws.SheetPassword = AttrText(xml, "password")
             For Each cellXml In xml.Elements("c")
                 Dim pos = ParseAddress(AttrText(cellXml, "r"))(0), text = AttrText(cellXml, "v")
                 Dim cell As New Cell With {.Fmt = AttrText(cellXml, "fmt"), .Formula = AttrText(cellXml, "f"), .Color = CInt(AttrNumber(cellXml, "color", -4105)), .Bold = AttrText(cellXml, "bold") = "1",

@@ -36,19 +36,19 @@ Public Class SheetTests
     End Sub
 
     <Theory>
-    <InlineData("ColorSheetsTabs", "3,5,7")>
-    <InlineData("RemoveColorSheetsTabs", "-4142,-4142,-4142")>
+    <InlineData("ColorSheetsTabs", "3,5,7,9")>
+    <InlineData("RemoveColorSheetsTabs", "-4142,-4142,-4142,-4142")>
     Public Sub TabColours(id As String, expected As String)
-        Open("<sheet name='A' tab='6'/><sheet name='B'/><sheet name='C' tab='9'/>")
+        Open("<sheet name='A' tab='6'/><chartsheet name='G' tab='4'/><sheet name='B' visible='0'/><sheet name='C' tab='9' visible='2'/>")
         Click(id)
         Assert.Equal(expected, String.Join(",", CType(App.ActiveWorkbook.Sheets, IEnumerable).Cast(Of Object).Select(Function(s) s.Tab.ColorIndex)))
     End Sub
 
     <Theory>
-    <InlineData("UnhideAllSheets", "-1,-1,-1,-1")>
-    <InlineData("SuperHideSheet", "-1,0,2,2")>
+    <InlineData("UnhideAllSheets", "-1,-1,-1,-1,-1")>
+    <InlineData("SuperHideSheet", "-1,0,0,2,2")>
     Public Sub SheetVisibility(id As String, expected As String)
-        Open("<sheet name='A'/><sheet name='B' visible='0'/><sheet name='C' visible='2'/><sheet name='D'/>")
+        Open("<sheet name='A'/><chartsheet name='G' visible='0'/><sheet name='B' visible='0'/><sheet name='C' visible='2'/><sheet name='D'/>")
         App.ActiveWorkbook.Sheets("D").Activate()
         Click(id)
         Assert.Equal(expected, Vis())
@@ -63,13 +63,15 @@ Public Class SheetTests
     End Sub
 
     <Fact>
-    Public Sub ExportAsWorkbookSavesUnderTheNameGiven()
-        Open("<sheet name='S'><c r='A1' v='x'/></sheet><sheet name='T'/>")
+    Public Sub ExportAsWorkbookSavesTheActiveSheetUnderTheNameGiven()
+        Dim w = Open("<sheet name='S'><c r='A1' v='x'/></sheet><sheet name='T'/>")
         Dim f = IO.Path.Combine(IO.Path.GetTempPath(), "openxl-" & Guid.NewGuid().ToString("N"), "Out.xls")
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(f))
         Click("ExportasWorkBook", f)
+        Assert.Equal("Book1.xml", w.Name)
+        Assert.Equal("S,T", SheetNames(w))
         Dim b = App.Workbooks.Open(f)
-        Assert.Equal("S,T", SheetNames(b))
+        Assert.Equal("S", SheetNames(b))
         Assert.Equal("x", b.Sheets("S").Range("A1").Value)
     End Sub
 
