@@ -138,6 +138,7 @@ Partial Public NotInheritable Class ThisAddIn
     Dim cel As Excel.Range = Nothing
     Dim btd As Excel.Range = Nothing
     Dim my_SHEET As Excel.Worksheet = oEXA.ActiveSheet
+    On Error Resume Next
     With my_SHEET
       ' Only formula cells whose result is an error are chosen, not error values typed in as
       ' constants.

@@ -90,5 +90,9 @@ Public Class SelectTests
         Open("<sheet name='S'><c r='A1' v='1'/><c r='B2' f='=1/0' v='#DIV/0!'/><c r='C3' v='#N/A'/><c r='D4' f='=A1' v='1'/></sheet>")
         Click("SelectErroneousCells")
         Assert.Equal("B2", Selected())
+        Open("<sheet name='S'><c r='A1' v='1'/><c r='D4' f='=A1' v='1'/></sheet>", "B1")
+        Click("SelectErroneousCells")
+        Assert.Equal("", Output)
+        Assert.Equal("B1", Selected())
     End Sub
 End Class
