@@ -70,7 +70,7 @@ Partial Public NotInheritable Class ThisAddIn
 
     Public Shared Sub oXL_Left_Delete()
         Dim oXLRng, oXLSelection As Excel.Range
-        Dim loc As Integer
+        Dim loc As String
         Dim oXLSheet As Worksheet
         oXLSheet = oEXA.ActiveSheet
         oXLSelection = oXLSheet.Cells.Application.Selection
@@ -104,7 +104,7 @@ Partial Public NotInheritable Class ThisAddIn
 
     Public Shared Sub oXL_Right_Delete()
         Dim oXLRng, oXLSelection As Excel.Range
-        Dim loc As Integer
+        Dim loc As String
         Dim oXLSheet As Worksheet
         oXLSheet = oEXA.ActiveSheet
         oXLSelection = oXLSheet.Cells.Application.Selection
@@ -601,9 +601,13 @@ Partial Public NotInheritable Class ThisAddIn
         End If
 
         For Each oXLRng In oXLSelection.Cells
-            ' Writing the value back removes the formula.
-            If oXLRng.HasFormula Then oXLRng.Value = oXLRng.Value
+            ' Pasting the value onto the cell removes the formula; errors and text stay as they are.
+            If oXLRng.HasFormula Then
+                oXLRng.Copy()
+                oXLRng.PasteSpecial(Paste:=Excel.XlPasteType.xlPasteValues)
+            End If
         Next
+        oEXA.CutCopyMode = False
 
         ToggleStuff(True)
         oXLSheet = Nothing

@@ -110,11 +110,11 @@ Public Class TextTests
     End Sub
 
     <Theory>
-    <InlineData("Left_Delete", "2", "cde", 345.0)>
-    <InlineData("Right_Delete", "2", "abc", 123.0)>
-    <InlineData("Custom_Delete", "2|4", "ae", 15.0)>
+    <InlineData("Left_Delete", "2", "cdefg", 345.0)>
+    <InlineData("Right_Delete", "2", "abcde", 123.0)>
+    <InlineData("Custom_Delete", "2|4", "aefg", 15.0)>
     Public Sub Deletes(id As String, r As String, expected As String, number As Double)
-        Col("v='abcde'", "v='12345'", "v='ab'")
+        Col("v='abcdefg'", "v='12345'", "v='ab'")
         Click(id, r.Split("|"c))
         Assert.Equal(expected, Cell("A1").Value)
         Assert.Equal(number, Cell("A2").Value)
@@ -127,8 +127,14 @@ Public Class TextTests
         Click("Custom_Delete", "3", "3")
         Assert.Equal({"Please provide start position of text to be deleted.", "Please provide end position of text to be deleted.", "Invalid Data Entered !"}, Dialogs.Shown)
         Assert.Equal("abcde", Cell("A1").Value)
+        Col("v='abcdefg'", "v='12345'", "v='10' f='=B1*2'")
         Click("Left_Delete", "x")
-        Assert.Equal("abcde", Cell("A1").Value)
+        Assert.Equal("Only numeric values are processed.", Dialogs.Shown.Last())
+        Click("Right_Delete")
+        Assert.Equal("Only numeric values are processed.", Dialogs.Shown.Last())
+        Assert.Equal("abcdefg", Cell("A1").Value)
+        Assert.Equal(12345.0, Cell("A2").Value)
+        Assert.Equal("=B1*2", Cell("A3").Formula)
     End Sub
 
     <Theory>
@@ -155,6 +161,8 @@ Public Class TextTests
 
     <Theory>
     <InlineData("Convert_Formulas_to_Values", "v='2' f='=1+1'", 2.0, "General")>
+    <InlineData("Convert_Formulas_to_Values", "v='#DIV/0!' t='e' f='=1/0'", -2146826281, "General")>
+    <InlineData("Convert_Formulas_to_Values", "v='007' t='s' f='=&quot;007&quot;'", "007", "General")>
     <InlineData("Convert_Textual_Numbers_to_Values", "v='12' t='s' fmt='@'", 12.0, "General")>
     <InlineData("Convert_Numbers_to_Textual_Values", "v='12.5'", "12.5", "@")>
     <InlineData("Change_Number_Sign", "v='-2.5'", 2.5, "General")>
