@@ -225,7 +225,7 @@ LABEL1:
         On Error Resume Next
         ToggleStuff(False)
         Dim i As Integer
-        Dim oSheet As Excel.Worksheet
+        Dim oSheet As Object
         For Each oSheet In oEXA.ActiveWorkbook.Sheets
             ' Tabs get colour indices 3, 5, 7 and so on in sheet order.
             oSheet.Tab.ColorIndex = 3 + i
@@ -239,7 +239,7 @@ LABEL1:
     Public Shared Sub oXL_RemoveColorSheetsTabs()
         On Error Resume Next
         ToggleStuff(False)
-        Dim oSheet As Excel.Worksheet
+        Dim oSheet As Object
         For Each oSheet In oEXA.ActiveWorkbook.Sheets
             oSheet.Tab.ColorIndex = Excel.XlColorIndex.xlColorIndexNone
         Next
@@ -251,7 +251,7 @@ LABEL1:
     Public Shared Sub oXL_UnhideAllSheets()
         On Error Resume Next
         ToggleStuff(False)
-        Dim oSheet As Excel.Worksheet
+        Dim oSheet As Object
         For Each oSheet In oEXA.ActiveWorkbook.Sheets
             oSheet.Visible = Excel.XlSheetVisibility.xlSheetVisible
         Next
