@@ -49,10 +49,10 @@ Done_Delete_Blank_Rows:
             ' a column that has not been checked yet.
             For intCol = .Column + .Columns.Count - 1 To 1 Step -1
                 ' A column counts as empty when row 65536 and row 1 are blank and End(xlUp) from
-                ' row 65536 stops at row 1. For example, intCol 3 gives Chr(67) "C", and a value
-                ' in C40 makes End(xlUp) stop at row 40, so column C is kept.
-                If Len(oX.Range(Chr(64 + intCol) & 65536).Value) = 0 And Len(oX.Range(Chr(64 + intCol) & 1).Value) = 0 AndAlso _
-                    oX.Range(Chr(64 + intCol) & 65536).End(Excel.XlDirection.xlUp).Row = 1 Then oX.Columns(intCol).Delete
+                ' row 65536 stops at row 1. For example, a value in C40 makes End(xlUp) from
+                ' C65536 stop at row 40, so column C is kept.
+                If Len(oX.Cells(65536, intCol).Value) = 0 And Len(oX.Cells(1, intCol).Value) = 0 AndAlso _
+                    oX.Cells(65536, intCol).End(Excel.XlDirection.xlUp).Row = 1 Then oX.Columns(intCol).Delete
             Next
         End With
 
@@ -78,7 +78,7 @@ Done_Delete_Empty_Columns:
         End With
         ' Taken before the selection moves, because this row is where the insert loop stops.
         Row_Number = oRange.Row
-        oX.Range(Chr(64 + intColumn) & intLastRow).Select()
+        oX.Cells(intLastRow, intColumn).Select()
         oRange = oX.Cells.Application.Selection
 
         With oRange

@@ -237,7 +237,7 @@ Partial Public NotInheritable Class ThisAddIn
             myColumn = myArr(i).Column - minColumn
             ' CountA totals the non-empty cells each block would cover, so the question below
             ' appears only when something would be overwritten.
-            counter = counter + oEXA.WorksheetFunction.CountA(myWS.Range(myPasteRange.Offset(myRow, myColumn), myPasteRange.Offset(myRow + myArr(i).Rows.Count - 1, myColumn + myArr(i).Columns.Count - 1)))
+            counter = counter + oEXA.WorksheetFunction.CountA(myPasteRange.Worksheet.Range(myPasteRange.Offset(myRow, myColumn), myPasteRange.Offset(myRow + myArr(i).Rows.Count - 1, myColumn + myArr(i).Columns.Count - 1)))
         Next i
         If counter <> 0 Then
             If MsgBox("Overwrite existing data?", vbQuestion + vbYesNo, "Copy Multiple Selection") <> vbYes Then Exit Sub

@@ -66,6 +66,10 @@ Namespace Microsoft.Office.Interop.Excel
         xlWBATWorksheet = -4167
     End Enum
 
+    Public Enum XlFileFormat
+        xlExcel8 = 56
+    End Enum
+
     Public Enum XlSaveAsAccessMode
         xlNoChange = 1
     End Enum
@@ -209,12 +213,14 @@ Namespace Microsoft.Office.Interop.Excel
             Return If(areas.Count = 0, Nothing, New Range(Args(0).Sheet, areas))
         End Function
 
-        ' Asks through VB's InputBox; Type 8 gives the Range of the address typed, on the active sheet.
+        ' Asks through VB's InputBox; Type 8 gives the Range of the address typed, on the active sheet
+        ' or on the sheet it names ("Sheet2!C1").
         Public Function InputBox(Prompt As String, Optional Title As Object = Nothing, Optional [Default] As Object = Nothing, Optional Left As Object = Nothing,
                                  Optional Top As Object = Nothing, Optional HelpFile As Object = Nothing, Optional HelpContextID As Object = Nothing,
                                  Optional [Type] As Object = Nothing) As Object
             Dim answer = Interaction.InputBox(Prompt, If(Title Is Nothing, "Input", CStr(Title)), If([Default] Is Nothing, "", CStr([Default])))
             If answer = "" Then Return False
+            If ArgIs([Type], 8) AndAlso answer.Contains("!") Then Return ActiveWorkbook.Sheets(answer.Split("!"c)(0)).Range(answer.Split("!"c)(1))
             If ArgIs([Type], 8) Then Return ActiveSheet.Range(answer)
             Return answer
         End Function
@@ -315,7 +321,8 @@ Namespace Microsoft.Office.Interop.Excel
             SaveAs(If(File = "", Name, File))
         End Sub
 
-        Public Sub SaveAs(Filename As Object, Optional AccessMode As XlSaveAsAccessMode = XlSaveAsAccessMode.xlNoChange)
+        ' Whatever the FileFormat, the file is written in the one file form of this stand-in.
+        Public Sub SaveAs(Filename As Object, Optional FileFormat As Object = Nothing, Optional AccessMode As XlSaveAsAccessMode = XlSaveAsAccessMode.xlNoChange)
             SaveCopyAs(Filename)
             SetFile(CStr(Filename))
             SavedForm = Form()
@@ -565,6 +572,7 @@ Namespace Microsoft.Office.Interop.Excel
             Get
                 Dim first = AsRange(Cell1)
                 If Cell2 Is Nothing Then Return first
+                If first.Sheet IsNot Me OrElse AsRange(Cell2).Sheet IsNot Me Then Throw Fail("Method 'Range' of object '_Worksheet' failed")
                 Return New Range(Me, first.Rects(0).Box(AsRange(Cell2).Rects(0)))
             End Get
         End Property

@@ -374,6 +374,12 @@ Namespace Microsoft.Office.Interop.Excel
             End Get
         End Property
 
+        Public ReadOnly Property Worksheet As Worksheet
+            Get
+                Return Sheet
+            End Get
+        End Property
+
         Public ReadOnly Property Application As Application
             Get
                 Return Sheet.Book.App

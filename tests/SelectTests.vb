@@ -15,10 +15,10 @@ Public Class SelectTests
 
     <Fact>
     Public Sub DelEmptyColsDeletesTheEmptyColumns()
-        Open("<sheet name='S'><c r='A1' v='a'/><c r='B3' bold='1'/><c r='C2' v='c'/><c r='E1' v='e'/></sheet>")
+        Open("<sheet name='S'><c r='A1' v='a'/><c r='B3' bold='1'/><c r='C2' v='c'/><c r='E1' v='e'/><c r='AB1' v='z'/></sheet>")
         Click("DelEmptyCols")
-        Assert.Equal("a,c,e", T("A1", "B2", "C1"))
-        Assert.Equal("A1:C2", App.ActiveSheet.UsedRange.Address(False, False))
+        Assert.Equal("a,c,e,z", T("A1", "B2", "C1", "D1"))
+        Assert.Equal("A1:D2", App.ActiveSheet.UsedRange.Address(False, False))
     End Sub
 
     ' Rows go in above each row from the end of the used range up to the selected row; 20 and 0 ask again, "x" ends.
@@ -26,7 +26,7 @@ Public Class SelectTests
     <InlineData("20", "2", 2, "a,b,,,c")>
     <InlineData("0", "x", 2, "a,b,c,,")>
     Public Sub InsertMultipleBlankRowsAsksForOneToFourteen(r1 As String, r2 As String, asked As Integer, texts As String)
-        Open("<sheet name='S'><c r='A1' v='a'/><c r='A2' v='b'/><c r='A3' v='c'/></sheet>", "A2")
+        Open("<sheet name='S'><c r='A1' v='a'/><c r='A2' v='b'/><c r='A3' v='c'/><c r='Z1' v='z'/></sheet>", "A2")
         Click("Insert_Multiple_Blank_Rows", r1, r2)
         Assert.Equal(asked, Dialogs.Shown.Count)
         Assert.Equal("Please provide number of lines(<15) to be inserted.", Dialogs.Shown(1))
@@ -44,6 +44,15 @@ Public Class SelectTests
         Assert.Equal(asked, Dialogs.Shown.Count)
         Assert.Equal("Specify the upper left cell for the paste range:", Dialogs.Shown(0))
         If asked = 2 Then Assert.Equal("Overwrite existing data?", Dialogs.Shown(1))
+    End Sub
+
+    <Fact>
+    Public Sub SelectionCopyPastesOnTheSheetOfTheCellGiven()
+        Open("<sheet name='S'><c r='A1' v='a'/><c r='A2' v='b'/><c r='C3' v='c'/></sheet><sheet name='T'><c r='G7' v='x'/></sheet>", "A1:A2,C3")
+        Click("Selection_Copy", "T!E5", "No")
+        Assert.Equal({"Specify the upper left cell for the paste range:", "Overwrite existing data?"}, Dialogs.Shown)
+        Click("Selection_Copy", "T!E5", "Yes")
+        Assert.Equal("a,b,c", String.Join(",", {"E5", "E6", "G7"}.Select(Function(x) App.ActiveWorkbook.Sheets("T").Range(x).Text)))
     End Sub
 
     ' One workbook with a cell for each property; B2 (font colour 3, fill 6, value "a") is the active cell.
