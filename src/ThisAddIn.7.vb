@@ -30,9 +30,13 @@ Partial Public NotInheritable Class ThisAddIn
         'Export active sheet into new workbook
         On Error Resume Next
         Dim osht As Excel.Worksheet
+        Dim fName As Object
         osht = oEXA.ActiveSheet
+        ' Cancel returns False, and then nothing is exported.
+        fName = oEXA.GetSaveAsFilename(, "MS Excel Files (97-2003) (*.xls), *.xls")
+        If TypeOf fName Is Boolean Then Exit Sub
         osht.Copy()
-        oEXA.ActiveWorkbook.SaveAs(oEXA.GetSaveAsFilename(, "MS Excel Files (97-2003) (*.xls), *.xls"))
+        oEXA.ActiveWorkbook.SaveAs(fName)
         osht = Nothing
         On Error GoTo 0
     End Sub
@@ -66,11 +70,13 @@ Partial Public NotInheritable Class ThisAddIn
                         .Name = sType
                     End With
                     osht.Range("A1").Select()
-                    .SaveAs(strPth & "\" & osht.Name & ".xls", AccessMode:=Excel.XlSaveAsAccessMode.xlNoChange)
+                    .SaveAs(strPth & "\" & osht.Name & ".xls", FileFormat:=Excel.XlFileFormat.xlExcel8, AccessMode:=Excel.XlSaveAsAccessMode.xlNoChange)
                     .Close(True)
                 End With
                 .CutCopyMode = False
             Next
+            .DisplayAlerts = True
+            .ScreenUpdating = True
         End With
         oAddBook = Nothing
         osht = Nothing
@@ -91,12 +97,12 @@ Partial Public NotInheritable Class ThisAddIn
                 MsgBox("There is a worksheet called as 'Master'." & vbCrLf _
                         & "Please remove or rename this worksheet since 'Master' would be" _
                         & "the name of the result worksheet of this process.", MsgBoxStyle.Exclamation, "Error")
+                ToggleStuff(True)
                 Exit Sub
             End If
         Next
         oEXA.ScreenUpdating = False 'disable screen updating
-        ' Master is added last so its index equals the sheet count, which the loop below uses to
-        ' skip it.
+        ' Master is added after the last worksheet, so the loop below stops when it reaches it.
         M = oAddBook.Worksheets.Add(After:=oAddBook.Worksheets(oAddBook.Worksheets.Count))
         M.Name = "Master"
         osht = oAddBook.Worksheets(1)
@@ -108,13 +114,14 @@ Partial Public NotInheritable Class ThisAddIn
             .Font.Bold = True
         End With
         For Each osht In oAddBook.Worksheets
-            If osht.Index = oAddBook.Worksheets.Count Then Exit For 'omit the last sheet => Master
+            If osht.Name = M.Name Then Exit For 'omit the last sheet => Master
             ' The range starts at row 2 to skip the header and ends at the last filled cell of
             ' column A. For example, a last row of 10 with 4 columns gives A2:D10.
             r = osht.Range(osht.Cells(2, 1), osht.Cells(65536, 1).End(Excel.XlDirection.xlUp).Resize(, lCols))
             ' 65536 is the row limit of the 97-2003 format. Each block goes below the last filled
-            ' cell in column A of Master.
-            M.Cells(65536, 1).End(Excel.XlDirection.xlUp).Offset(1).Resize(r.Rows.Count, r.Columns.Count).Value = r.Value
+            ' cell in column A of Master. A sheet with nothing below its header gives a range
+            ' from row 1, which is skipped.
+            If r.Row > 1 Then M.Cells(65536, 1).End(Excel.XlDirection.xlUp).Offset(1).Resize(r.Rows.Count, r.Columns.Count).Value = r.Value
         Next
         M.Columns.AutoFit()
         oAddBook = Nothing : osht = Nothing : M = Nothing : r = Nothing
@@ -182,7 +189,9 @@ Partial Public NotInheritable Class ThisAddIn
             For Each name In oEXA.ActiveWorkbook.Names
                 name.Delete()
             Next
-            .ActiveWorkbook.SaveCopyAs(oEXA.GetSaveAsFilename(, "MS Excel Files (97-2003) (*.xls), *.xls"))
+            ' Cancel returns False, and then the copy is closed unsaved.
+            Dim fName As Object = oEXA.GetSaveAsFilename(, "MS Excel Files (97-2003) (*.xls), *.xls")
+            If Not TypeOf fName Is Boolean Then .ActiveWorkbook.SaveCopyAs(fName)
             .ActiveWorkbook.Close(False)
             .ScreenUpdating = True
         End With

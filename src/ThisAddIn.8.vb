@@ -58,7 +58,7 @@ Partial Public NotInheritable Class ThisAddIn
                         ' The tally table holds 501 distinct values (indexes 0 to 500); values
                         ' beyond that are not stored.
                         For i = 0 To 500
-                            If iItems(i) Like rngCurrentCell.Value Then
+                            If iItems(i) = rngCurrentCell.Value Then
                                 aCount(i) += 1
                                 bnew = True
                                 Exit For
@@ -207,7 +207,9 @@ Partial Public NotInheritable Class ThisAddIn
         End With
         With oChart
             .Paste()
-            .Export(CStr(oEXA.GetSaveAsFilename(, "Image File (*.gif), *.gif")))
+            ' Cancel returns False, and then no file is written.
+            Dim fName As Object = oEXA.GetSaveAsFilename(, "Image File (*.gif), *.gif")
+            If Not TypeOf fName Is Boolean Then .Export(CStr(fName))
             ' Parent is the chart object holding the chart, so this removes the temporary chart
             ' from the sheet.
             .Parent.Delete()

@@ -73,6 +73,11 @@ Public Class SheetTests
         Dim b = App.Workbooks.Open(f)
         Assert.Equal("S", SheetNames(b))
         Assert.Equal("x", b.Sheets("S").Range("A1").Value)
+        Dim n = App.Workbooks.Count
+        w.Sheets("S").Activate()
+        Click("ExportasWorkBook")
+        Assert.Equal(n, App.Workbooks.Count)
+        Assert.Same(w, App.ActiveWorkbook)
     End Sub
 
     <Fact>
@@ -80,6 +85,7 @@ Public Class SheetTests
         Dim w = Open("<sheet name='S'><c r='A1' v='x'/></sheet><sheet name='T'><c r='B2' v='2'/></sheet>")
         Click("SaveShtsAsBook")
         Assert.Equal("Done! Please Check the location of this workbook.", Dialogs.Shown(0))
+        Assert.True(App.DisplayAlerts And App.ScreenUpdating)
         For Each n In {"S", "T"}
             Dim b = App.Workbooks.Open(IO.Path.Combine(w.Path, "Book1", n & ".xls"))
             Assert.Equal(n, SheetNames(b))
@@ -91,10 +97,10 @@ Public Class SheetTests
     <Fact>
     Public Sub MergeWorksheetsStacksRowsUnderTheFirstHeader()
         Open("<sheet name='A'><c r='A1' v='H1'/><c r='B1' v='H2'/><c r='A2' v='1'/><c r='B2' v='2'/></sheet>" &
-             "<sheet name='B'><c r='A1' v='h'/><c r='A2' v='3'/><c r='B2' v='4'/><c r='C2' v='9'/><c r='A3' v='5'/><c r='B3' v='6'/></sheet>")
+             "<chartsheet name='G'/><sheet name='B'><c r='A1' v='h'/><c r='A2' v='3'/><c r='B2' v='4'/><c r='C2' v='9'/><c r='A3' v='5'/><c r='B3' v='6'/></sheet>")
         Click("MergeWorksheets")
         Dim m = App.ActiveWorkbook.Sheets("Master")
-        Assert.Equal("A,B,Master", SheetNames())
+        Assert.Equal("A,G,B,Master", SheetNames())
         Assert.Equal("$A$1:$B$4", m.UsedRange.Address)
         Assert.Equal("H1,H2,1,2,3,4,5,6", Txt(m.UsedRange))
         Assert.True(m.Range("B1").Font.Bold)
@@ -107,6 +113,7 @@ Public Class SheetTests
         Click("MergeWorksheets")
         Assert.Equal("There is a worksheet called as 'Master'." & vbCrLf & "Please remove or rename this worksheet since 'Master' would bethe name of the result worksheet of this process.", Dialogs.Shown(0))
         Assert.Equal("A,Master", SheetNames())
+        Assert.True(App.ScreenUpdating)
         Assert.Equal(0, App.WorksheetFunction.CountA(App.ActiveWorkbook.Sheets("Master").Cells))
     End Sub
 
