@@ -156,7 +156,7 @@ Partial Public NotInheritable Class ThisAddIn
 
         ' Positions are 1-based and inclusive: "ABCDEFG" with 2 and 4 gives "AEFG". Only cells
         ' longer than Endloc are changed.
-        If Startloc < Endloc Then
+        If Startloc <= Endloc Then
             For Each oXLRng In oXLSelection.Cells
                 If Len(CStr(oXLRng.Value)) > Endloc Then oXLRng.Value = Mid(oXLRng.Value, 1, Startloc - 1) & Mid(oXLRng.Value, Endloc + 1, Len(CStr(oXLRng.Value)))
             Next
@@ -339,9 +339,9 @@ Partial Public NotInheritable Class ThisAddIn
             If Mid(cell, I, 1) >= "0" And Mid(cell, I, 1) <= "9" Then
                 flag = 1
                 ExtractDigits = ExtractDigits & Mid(cell, I, 1)
-                ' Multiplying by 1 turns the digits into a number on each pass, so leading zeros
-                ' drop: "ab0071cd5" gives 71.
-                ExtractDigits = ExtractDigits * 1
+                ' CDec turns the digits into a number on each pass, so leading zeros drop:
+                ' "ab0071cd5" gives 71. A Decimal keeps up to 28 digits without an exponent.
+                ExtractDigits = CDec(ExtractDigits)
             ElseIf flag = 1 Then
                 Exit Function
             End If

@@ -122,15 +122,15 @@ ends:
             ' Keys match in any letter case. An unknown key opens the browser with no page.
             Select Case UCase(keyVal)
                 Case "LIVE"
-                    .Navigate("http://search.live.com/results.aspx?q=" & oEXA.ActiveCell.Value & "&go=&form=QBRE")
+                    .Navigate("http://search.live.com/results.aspx?q=" & Uri.EscapeDataString(CStr(oEXA.ActiveCell.Value)) & "&go=&form=QBRE")
                 Case "GOOGLE"
-                    .Navigate("http://www.google.co.in/search?hl=en&q=" & oEXA.ActiveCell.Value & "&meta=&aq=f&oq=")
+                    .Navigate("http://www.google.co.in/search?hl=en&q=" & Uri.EscapeDataString(CStr(oEXA.ActiveCell.Value)) & "&meta=&aq=f&oq=")
                 Case "YAHOO"
-                    .Navigate("http://search.yahoo.com/search?fr=yfp-t-in&type=ds&p=" & oEXA.ActiveCell.Value)
+                    .Navigate("http://search.yahoo.com/search?fr=yfp-t-in&type=ds&p=" & Uri.EscapeDataString(CStr(oEXA.ActiveCell.Value)))
                 Case "ZENBEREN"
-                    .Navigate("http://www.macrotips.example/search?q=" & oEXA.ActiveCell.Value)
+                    .Navigate("http://www.macrotips.example/search?q=" & Uri.EscapeDataString(CStr(oEXA.ActiveCell.Value)))
                 Case "EBAY"
-                    .Navigate("http://shop.ebay.com/?_from=R40&_trksid=m38.l1313&_nkw=" & oEXA.ActiveCell.Value & "&_sacat=See-All-Categories")
+                    .Navigate("http://shop.ebay.com/?_from=R40&_trksid=m38.l1313&_nkw=" & Uri.EscapeDataString(CStr(oEXA.ActiveCell.Value)) & "&_sacat=See-All-Categories")
                 Case "FORUMS"
                     .Navigate("http://groups.google.com/group/excel-macros/subscribe")
                 Case "VBAMACROS"

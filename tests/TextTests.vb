@@ -66,6 +66,7 @@ Public Class TextTests
     <Theory>
     <InlineData("Extract_Digits", "ab0071cd5", 71.0)>
     <InlineData("Extract_Digits", "abc", Nothing)>
+    <InlineData("Extract_Digits", "no 12345678901234567.", 12345678901234568.0)>
     <InlineData("Extract_Alpha", "12abC3de", "abC")>
     <InlineData("Extract_Alpha", "123", Nothing)>
     Public Sub ExtractKeepsTheFirstRun(id As String, v As String, expected As Object)
@@ -124,7 +125,7 @@ Public Class TextTests
     <Fact>
     Public Sub DeletesIgnoreBadInput()
         Col("v='abcde'")
-        Click("Custom_Delete", "3", "3")
+        Click("Custom_Delete", "4", "3")
         Assert.Equal({"Please provide start position of text to be deleted.", "Please provide end position of text to be deleted.", "Invalid Data Entered !"}, Dialogs.Shown)
         Assert.Equal("abcde", Cell("A1").Value)
         Col("v='abcdefg'", "v='12345'", "v='10' f='=B1*2'")
