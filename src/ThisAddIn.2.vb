@@ -156,7 +156,7 @@ Partial Public NotInheritable Class ThisAddIn
 
         ' Positions are 1-based and inclusive: "ABCDEFG" with 2 and 4 gives "AEFG". Only cells
         ' longer than Endloc are changed.
-        If Startloc <= Endloc Then
+        If Startloc < Endloc Or (Startloc = Endloc And Startloc > 0) Then
             For Each oXLRng In oXLSelection.Cells
                 If Len(CStr(oXLRng.Value)) > Endloc Then oXLRng.Value = Mid(oXLRng.Value, 1, Startloc - 1) & Mid(oXLRng.Value, Endloc + 1, Len(CStr(oXLRng.Value)))
             Next
