@@ -34,10 +34,9 @@ Partial Public NotInheritable Class ThisAddIn
     ''' </summary>
     Public Shared Sub oXL_ChartSlideShow()
 
-        Dim sh, sh1 As Microsoft.Office.Interop.Excel.Worksheet
+        Dim sh1 As Microsoft.Office.Interop.Excel.Worksheet
         Dim oCht As Microsoft.Office.Interop.Excel.Chart
 
-        sh = oEXA.ActiveSheet
         sh1 = oEXA.ActiveSheet
 
         oEXA.DisplayFullScreen = True
@@ -88,7 +87,7 @@ ends:
     Public Shared Sub oXL_DeleteAllPivots()
 
         Dim CurrentSheet As Microsoft.Office.Interop.Excel.Worksheet
-        Dim pt, pts As Microsoft.Office.Interop.Excel.PivotTable
+        Dim pt As Microsoft.Office.Interop.Excel.PivotTable
         Dim RT As Microsoft.Office.Interop.Excel.Range
         Dim pttts As Microsoft.Office.Interop.Excel.PivotTables
 
@@ -106,7 +105,6 @@ ends:
 
         CurrentSheet = Nothing
         pt = Nothing
-        pts = Nothing
         RT = Nothing
         pttts = Nothing
         ToggleStuff(True)

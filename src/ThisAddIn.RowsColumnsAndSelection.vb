@@ -17,8 +17,8 @@ Partial Public NotInheritable Class ThisAddIn
     Inherits Microsoft.Office.Tools.AddIn
 
     Public Shared Sub oXL_DeleteBlankRows2()
-        Dim oX As Excel.Worksheet, oRange As Excel.Range
-        oX = oEXA.ActiveSheet : oRange = oX.Cells.Application.Selection
+        Dim oX As Excel.Worksheet
+        oX = oEXA.ActiveSheet
         ToggleStuff(False)
         On Error GoTo Done_Delete_Blank_Rows
 
@@ -31,14 +31,14 @@ Partial Public NotInheritable Class ThisAddIn
             Next
         End With
 
-        oX = Nothing : oRange = Nothing
+        oX = Nothing
 Done_Delete_Blank_Rows:
         ToggleStuff(True)
     End Sub
 
     Public Shared Sub oXL_DelEmptyCols()
-        Dim oX As Excel.Worksheet, oRange As Excel.Range
-        oX = oEXA.ActiveSheet : oRange = oX.Cells.Application.Selection
+        Dim oX As Excel.Worksheet
+        oX = oEXA.ActiveSheet
         ToggleStuff(False)
         ' Any error jumps to the label, so ToggleStuff(True) still runs.
         On Error GoTo Done_Delete_Empty_Columns
@@ -56,7 +56,7 @@ Done_Delete_Blank_Rows:
             Next
         End With
 
-        oX = Nothing : oRange = Nothing
+        oX = Nothing
 Done_Delete_Empty_Columns:
         ToggleStuff(True)
     End Sub
@@ -203,7 +203,7 @@ Done_Insert_Multiple_Blank_Rows:
         Dim oX As Excel.Worksheet
         oX = oEXA.ActiveSheet : oSelection = oX.Cells.Application.Selection
         On Error Resume Next
-        oRange = oX.UsedRange : oRange = oSelection.Parent.UsedRange
+        oRange = oSelection.Parent.UsedRange
 
         oOldRange = oSelection
         If Not (oOldRange Is Nothing) Then

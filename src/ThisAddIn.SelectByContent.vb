@@ -135,8 +135,6 @@ Partial Public NotInheritable Class ThisAddIn
   End Sub
 
   Public Shared Sub oXL_SelectErroneousCells()
-    Dim cel As Excel.Range = Nothing
-    Dim btd As Excel.Range = Nothing
     Dim my_SHEET As Excel.Worksheet = oEXA.ActiveSheet
     On Error Resume Next
     With my_SHEET
@@ -144,8 +142,6 @@ Partial Public NotInheritable Class ThisAddIn
       ' constants.
       .Cells.SpecialCells(Excel.XlCellType.xlCellTypeFormulas, Excel.XlSpecialCellsValue.xlErrors).Select()
       my_SHEET = Nothing
-      cel = Nothing
-      btd = Nothing
     End With
     On Error GoTo 0
   End Sub
@@ -207,13 +203,11 @@ Partial Public NotInheritable Class ThisAddIn
     Dim c1 As Excel.Range
     Dim c2 As Excel.Range
     Dim C3 As Excel.Range = Nothing
-    Dim my_SELECTION As Excel.Range
     Dim btd As Excel.Range = Nothing
     Dim Check As Object
     c1 = Nothing
     c2 = Nothing
     Dim my_SHEET As Excel.Worksheet = oEXA.ActiveSheet
-    my_SELECTION = my_SHEET.Cells.Application.Selection
     On Error Resume Next
     With my_SHEET
       ' Every non-blank cell walks the whole used range again, so 1,000 used cells cost about a

@@ -43,7 +43,7 @@ Partial Public NotInheritable Class ThisAddIn
     Public Shared Sub oXL_SaveShtsAsBook()
         'Save each sheet as workbook
         Dim strPth As String, i As Long, sType As String
-        Dim osht As Excel.Worksheet, oAddBook As Excel.Worksheet
+        Dim osht As Excel.Worksheet
         osht = oEXA.ActiveSheet
         On Error Resume Next
         ' The folder is named after the workbook minus its last four characters and sits beside
@@ -78,7 +78,6 @@ Partial Public NotInheritable Class ThisAddIn
             .DisplayAlerts = True
             .ScreenUpdating = True
         End With
-        oAddBook = Nothing
         osht = Nothing
         MsgBox("Done! Please Check the location of this workbook.")
         On Error GoTo 0
@@ -163,7 +162,6 @@ Partial Public NotInheritable Class ThisAddIn
         'Save selected sheets as workbook
         On Error Resume Next
         Dim osht As Excel.Worksheet
-        Dim osht2 As Excel.Worksheet
         Dim name As Excel.Name
         osht = Nothing
         If MsgBox("Copy specific sheets to a new workbook" & Chr(13) & "New sheets will be pasted as values, named ranges removed", MsgBoxStyle.YesNo, "NewCopy") = MsgBoxResult.No Then
@@ -195,7 +193,7 @@ Partial Public NotInheritable Class ThisAddIn
             .ActiveWorkbook.Close(False)
             .ScreenUpdating = True
         End With
-        osht = Nothing : osht2 = Nothing : name = Nothing
+        osht = Nothing : name = Nothing
         ToggleStuff(True)
         Exit Sub
 NoSelectedSheets:

@@ -147,9 +147,9 @@ Partial Public NotInheritable Class ThisAddIn
     Public Shared Function CheckSelection() As Boolean
         Dim wsheet As Worksheet
         Dim oWrng As Range
-        wsheet = CType(oEXA.ActiveSheet, Worksheet)
+        wsheet = oEXA.ActiveSheet
 
-        oWrng = CType(wsheet.Cells.Application.Selection, Range)
+        oWrng = wsheet.Cells.Application.Selection
         Dim i As Integer
         ' Address(0, 0) gives the address without $ signs. A whole-column selection such as "A:C"
         ' has no row digits, so the result stays False; "A1:C5", "1:3" and "A:A,C3" all contain a
@@ -199,9 +199,8 @@ Partial Public NotInheritable Class ThisAddIn
         Dim myWS As Worksheet
         Dim myRange As Range
         Dim myPasteRange As Range
-        Dim myRelRange As Range
         myWS = oEXA.ActiveSheet
-        myRange = CType(myWS.Cells.Application.Selection, Range)
+        myRange = myWS.Cells.Application.Selection
 
         areaCount = myRange.Areas.Count
         Dim myArr(areaCount - 1) As Excel.Range
@@ -216,7 +215,6 @@ Partial Public NotInheritable Class ThisAddIn
             If myArr(i).Row < maxRow Then maxRow = myArr(i).Row
             If myArr(i).Column < minColumn Then minColumn = myArr(i).Column
         Next
-        myRelRange = CType(myWS.Cells(maxRow, minColumn), Range) ' Current Row and Column 
         On Error Resume Next
         ' Type 8 makes the reply a Range. Cancel returns False instead, the cast fails silently
         ' and myPasteRange stays Nothing.
@@ -256,9 +254,9 @@ Partial Public NotInheritable Class ThisAddIn
         Dim mcell As Excel.Range
         Dim wsheet As Worksheet
         Dim oWrng As Range
-        wsheet = CType(oEXA.ActiveSheet, Worksheet)
+        wsheet = oEXA.ActiveSheet
 
-        oWrng = CType(wsheet.Cells.Application.Selection, Range)
+        oWrng = wsheet.Cells.Application.Selection
 
         ' A cell that raises an error is skipped and the loop goes on with the next cell.
         On Error Resume Next
@@ -283,9 +281,9 @@ Partial Public NotInheritable Class ThisAddIn
         Dim mcell As Excel.Range
         Dim wsheet As Worksheet
         Dim oWrng As Range
-        wsheet = CType(oEXA.ActiveSheet, Worksheet)
+        wsheet = oEXA.ActiveSheet
 
-        oWrng = CType(wsheet.Cells.Application.Selection, Range)
+        oWrng = wsheet.Cells.Application.Selection
 
         On Error Resume Next
         ToggleStuff(False)
@@ -312,9 +310,9 @@ Partial Public NotInheritable Class ThisAddIn
         Dim mcell As Excel.Range
         Dim wsheet As Worksheet
         Dim oWrng As Range
-        wsheet = CType(oEXA.ActiveSheet, Worksheet)
+        wsheet = oEXA.ActiveSheet
 
-        oWrng = CType(wsheet.Cells.Application.Selection, Range)
+        oWrng = wsheet.Cells.Application.Selection
         ToggleStuff(False)
         If CheckSelection() = False Then
             MsgBox("This operation can't be applied to the whole column due to " & vbCrLf & "large amount of rows in Excel 2007. Please select limited data" & vbCrLf & " and reapply the operation.")
@@ -341,9 +339,9 @@ Partial Public NotInheritable Class ThisAddIn
         Dim mcell As Excel.Range
         Dim wsheet As Worksheet
         Dim oWrng As Range
-        wsheet = CType(oEXA.ActiveSheet, Worksheet)
+        wsheet = oEXA.ActiveSheet
 
-        oWrng = CType(wsheet.Cells.Application.Selection, Range)
+        oWrng = wsheet.Cells.Application.Selection
         ToggleStuff(False)
         If CheckSelection() = False Then
             MsgBox("This operation can't be applied to the whole column due to " & vbCrLf & "large amount of rows in Excel 2007. Please select limited data" & vbCrLf & " and reapply the operation.")
@@ -372,9 +370,9 @@ Partial Public NotInheritable Class ThisAddIn
         Dim wsheet As Worksheet
         Dim oWrng As Range
 
-        wsheet = CType(oEXA.ActiveSheet, Worksheet)
+        wsheet = oEXA.ActiveSheet
 
-        oWrng = CType(wsheet.Cells.Application.Selection, Range)
+        oWrng = wsheet.Cells.Application.Selection
         ToggleStuff(False)
         If CheckSelection() = False Then
             MsgBox("This operation can't be applied to the whole column due to " & vbCrLf & "large amount of rows in Excel 2007. Please select limited data" & vbCrLf & " and reapply the operation.")
@@ -407,9 +405,9 @@ Partial Public NotInheritable Class ThisAddIn
         Dim mcell As Excel.Range
         Dim wsheet As Worksheet
         Dim oWrng As Range
-        wsheet = CType(oEXA.ActiveSheet, Worksheet)
+        wsheet = oEXA.ActiveSheet
 
-        oWrng = CType(wsheet.Cells.Application.Selection, Range)
+        oWrng = wsheet.Cells.Application.Selection
 
         On Error Resume Next
         ToggleStuff(False)
@@ -433,9 +431,9 @@ Partial Public NotInheritable Class ThisAddIn
         Dim mcell As Excel.Range
         Dim wsheet As Worksheet
         Dim oWrng As Range
-        wsheet = CType(oEXA.ActiveSheet, Worksheet)
+        wsheet = oEXA.ActiveSheet
 
-        oWrng = CType(wsheet.Cells.Application.Selection, Range)
+        oWrng = wsheet.Cells.Application.Selection
 
         On Error Resume Next
         ToggleStuff(False)
