@@ -88,34 +88,34 @@ ends:
 
         Dim CurrentSheet As Microsoft.Office.Interop.Excel.Worksheet
         Dim pt As Microsoft.Office.Interop.Excel.PivotTable
-        Dim RT As Microsoft.Office.Interop.Excel.Range
-        Dim pttts As Microsoft.Office.Interop.Excel.PivotTables
+        Dim tableRange As Microsoft.Office.Interop.Excel.Range
+        Dim allPivots As Microsoft.Office.Interop.Excel.PivotTables
 
         CurrentSheet = oEXA.ActiveSheet
-        pttts = CurrentSheet.PivotTables()
+        allPivots = CurrentSheet.PivotTables()
         ToggleStuff(False)
 
-        For Each pt In pttts
+        For Each pt In allPivots
             ' With an empty name and xlDataAndLabel the whole table is selected. PivotSelect
             ' returns nothing, so the range is read back from Selection.
             pt.PivotSelect("", Microsoft.Office.Interop.Excel.XlPTSelectionMode.xlDataAndLabel, True)
-            RT = oEXA.Selection
-            RT.ClearContents()
+            tableRange = oEXA.Selection
+            tableRange.ClearContents()
         Next
 
         CurrentSheet = Nothing
         pt = Nothing
-        RT = Nothing
-        pttts = Nothing
+        tableRange = Nothing
+        allPivots = Nothing
         ToggleStuff(True)
         On Error GoTo 0
     End Sub
 
     Public Shared Sub oxl_OpenIE(ByVal keyVal As String)
 
-        Dim sIE_XP As InternetExplorer
-        sIE_XP = New InternetExplorer
-        With sIE_XP
+        Dim oIE As InternetExplorer
+        oIE = New InternetExplorer
+        With oIE
             .Visible = True
             ' Keys match in any letter case. An unknown key opens the browser with no page.
             Select Case UCase(keyVal)
@@ -145,7 +145,7 @@ ends:
                     .Navigate("http://www.macrotips.example/2008/09/about-us.html")
             End Select
         End With
-        sIE_XP = Nothing
+        oIE = Nothing
     End Sub
 
     ''' <summary>

@@ -106,18 +106,18 @@ Partial Public NotInheritable Class ThisAddIn
         On Error GoTo 0
     End Sub
 
-    Public Shared Sub oXL_CountDuplicatesofActivecell()
+    Public Shared Sub oXL_CountDuplicatesofActiveCell()
         Dim rDupes As Excel.Range = Nothing
         Dim rCell As Excel.Range = Nothing
-        Dim sStr As String
+        Dim sValue As String
         Dim rngCurrentCell As Excel.Range
         Dim oActiveSheet As Excel.Worksheet = oEXA.ActiveSheet
         On Error Resume Next
-        sStr = oEXA.ActiveCell.Value
+        sValue = oEXA.ActiveCell.Value
         ' Trim applies to the scanned cells, not to the active cell's value, and the active cell
         ' matches itself when it lies in the used range.
         For Each rCell In oActiveSheet.UsedRange.Cells
-            If Trim(rCell.Value) = sStr Then
+            If Trim(rCell.Value) = sValue Then
                 If rDupes Is Nothing Then
                     rDupes = rCell
                 Else

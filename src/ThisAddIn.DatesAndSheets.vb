@@ -179,10 +179,10 @@ Partial Public NotInheritable Class ThisAddIn
     Public Shared Sub oXL_InsertBlankSheets()
         On Error Resume Next
         ToggleStuff(False)
-        Dim oint As Integer = InputBox("Please enter the number of Blank Sheets to be inserted.", "Insert Worksheet(s)", 1, -1, -1)
-        Dim iint As Integer
+        Dim iSheets As Integer = InputBox("Please enter the number of Blank Sheets to be inserted.", "Insert Worksheet(s)", 1, -1, -1)
+        Dim i As Integer
         ' A count of zero or less adds no sheets. Each new sheet goes before the first sheet.
-        For iint = 1 To oint
+        For i = 1 To iSheets
             oEXA.ActiveWorkbook.Sheets.Add(oEXA.ActiveWorkbook.Sheets(1))
         Next
         ToggleStuff(True)

@@ -247,17 +247,17 @@ Done_Insert_Multiple_Blank_Rows:
 
     Public Shared Sub oXL_SelectActiveCellValue()
         Dim oCell As Excel.Range, oFinalRange As Excel.Range = Nothing
-        Dim sString As String, oX As Excel.Worksheet = oEXA.ActiveSheet
+        Dim sValue As String, oX As Excel.Worksheet = oEXA.ActiveSheet
         On Error Resume Next
         ToggleStuff(False)
 
         'Get the value of the active cell
-        sString = oEXA.ActiveCell.Value
+        sValue = oEXA.ActiveCell.Value
 
         'Compare all other cells with this value
         For Each oCell In oX.UsedRange.Cells
             'Add this cell to the collection, if it matches
-            If Trim(oCell.Value) = sString Then
+            If Trim(oCell.Value) = sValue Then
                 If oFinalRange Is Nothing Then
                     oFinalRange = oCell
                 Else
@@ -268,7 +268,7 @@ Done_Insert_Multiple_Blank_Rows:
         If Not oFinalRange Is Nothing Then oFinalRange.Select()
         ToggleStuff(True)
 
-        oX = Nothing : oFinalRange = Nothing : sString = Nothing : oCell = Nothing
+        oX = Nothing : oFinalRange = Nothing : sValue = Nothing : oCell = Nothing
         On Error GoTo 0
     End Sub
 

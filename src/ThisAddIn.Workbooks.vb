@@ -42,7 +42,7 @@ Partial Public NotInheritable Class ThisAddIn
     End Sub
     Public Shared Sub oXL_SaveShtsAsBook()
         'Save each sheet as workbook
-        Dim strPth As String, i As Long, sType As String
+        Dim strPth As String, i As Long, sName As String
         Dim osht As Excel.Worksheet
         osht = oEXA.ActiveSheet
         On Error Resume Next
@@ -59,7 +59,7 @@ Partial Public NotInheritable Class ThisAddIn
             MkDir(strPth)
             For i = 1 To oEXA.ActiveWorkbook.Sheets.Count
                 oEXA.ActiveWorkbook.Sheets(i).Activate()
-                sType = oEXA.ActiveSheet.Name
+                sName = oEXA.ActiveSheet.Name
                 osht = oEXA.ActiveSheet
                 osht.Cells.Copy()
                 ' This template gives a one-sheet workbook, so the paste lands on its only sheet.
@@ -67,7 +67,7 @@ Partial Public NotInheritable Class ThisAddIn
                 With .ActiveWorkbook
                     With .ActiveSheet
                         .Paste()
-                        .Name = sType
+                        .Name = sName
                     End With
                     osht.Range("A1").Select()
                     .SaveAs(strPth & "\" & osht.Name & ".xls", FileFormat:=Excel.XlFileFormat.xlExcel8, AccessMode:=Excel.XlSaveAsAccessMode.xlNoChange)

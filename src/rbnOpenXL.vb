@@ -366,9 +366,7 @@ Public Class rbnOpenXL
     End Sub
 
     Public Sub CountDuplicatesofActiveCell(ByVal control As IRibbonControl)
-        ' Visual Basic identifiers are case-insensitive, so the lower-case "cell" still
-        ' resolves to the same member.
-        ThisAddIn.oXL_CountDuplicatesofActivecell()
+        ThisAddIn.oXL_CountDuplicatesofActiveCell()
 
     End Sub
 
