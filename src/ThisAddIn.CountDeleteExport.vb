@@ -195,13 +195,13 @@ Partial Public NotInheritable Class ThisAddIn
             ToggleStuff(True)
             Exit Sub
         End If
-        rngaddress.CopyPicture(Appearance:=1, format:=Excel.XlCopyPictureFormat.xlPicture)
+        rngaddress.CopyPicture(Appearance:=Excel.XlPictureAppearance.xlScreen, format:=Excel.XlCopyPictureFormat.xlPicture)
         ' The picture is pasted onto the sheet as a bitmap first so it has a size the chart can be
         ' built from.
         oEXA.ActiveSheet.PasteSpecial(Format:="Bitmap")
         bpaste = oActiveSheet.Cells.Application.Selection
         With bpaste
-            .CopyPicture(1, 1)
+            .CopyPicture(Excel.XlPictureAppearance.xlScreen, 1)
             ' The 8-point margin keeps the picture from being clipped by the chart's border.
             oChart = oEXA.ActiveSheet.ChartObjects.Add(1, 1, .Width + 8, .Height + 8).Chart
         End With

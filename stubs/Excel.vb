@@ -82,6 +82,10 @@ Namespace Microsoft.Office.Interop.Excel
         xlPasteSpecialOperationNone = -4142
     End Enum
 
+    Public Enum XlPictureAppearance
+        xlScreen = 1
+    End Enum
+
     Public Enum XlCopyPictureFormat
         xlPicture = -4147
         xlBitmap = 2
