@@ -58,7 +58,7 @@ Partial Public NotInheritable Class ThisAddIn
                         ' The tally table holds 501 distinct values (indexes 0 to 500); values
                         ' beyond that are not stored.
                         For i = 0 To 500
-                            If iItems(i) = rngCurrentCell.Value Then
+                            If iItems(i) = CStr(rngCurrentCell.Value) Then
                                 aCount(i) += 1
                                 bnew = True
                                 Exit For

@@ -3,9 +3,9 @@ Imports Xunit
 Public Class CountExportTests
     <Fact>
     Public Sub CountDuplicatesListsValuesSeenMoreThanOnceCaseSensitive()
-        Open("<sheet name='S'><c r='A1' v='a'/><c r='A2' v='b'/><c r='A3' v='a'/><c r='A4' v='A'/><c r='A5' v='a'/><c r='B1' v='b'/></sheet>", "A1:B5")
+        Open("<sheet name='S'><c r='A1' v='a'/><c r='A2' v='b'/><c r='A3' v='a'/><c r='A4' v='A'/><c r='A5' v='a'/><c r='B1' v='b'/><c r='B2' v='5'/><c r='B3' v='5'/></sheet>", "A1:B5")
         Click("CountDuplicates")
-        Assert.Equal("Total 5 Duplicates found as shown below:" & vbCrLf & vbCrLf & "a:3" & vbCrLf & "b:2", Dialogs.Shown(0))
+        Assert.Equal("Total 7 Duplicates found as shown below:" & vbCrLf & vbCrLf & "a:3" & vbCrLf & "b:2" & vbCrLf & "5:2", Dialogs.Shown(0))
     End Sub
 
     <Fact>
